@@ -1,0 +1,3 @@
+Imports System.Reflection
+
+<Assembly: AssemblyDescription("Setup for the NORRETRA 3MF CLEANER")>
