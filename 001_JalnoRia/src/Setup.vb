@@ -121,8 +121,8 @@ Partial Friend NotInheritable Class SetupShell
   Private Sub OnClosed(sender As Object, e As EventArgs)
     ' The exists check also covers a window closed after uninstalling.
     If finished AndAlso launchCheck.IsChecked.GetValueOrDefault() AndAlso IO.File.Exists(Installation.AppPath) Then
-      Dim psi As New Diagnostics.ProcessStartInfo(Installation.AppPath) With {.UseShellExecute = True, .WorkingDirectory = Installation.Folder}
-      Diagnostics.Process.Start(psi)
+      Dim psi As New System.Diagnostics.ProcessStartInfo(Installation.AppPath) With {.UseShellExecute = True, .WorkingDirectory = Installation.Folder}
+      System.Diagnostics.Process.Start(psi)
     End If
   End Sub
 End Class
