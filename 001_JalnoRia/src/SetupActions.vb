@@ -7,11 +7,8 @@ Partial Friend NotInheritable Class SetupShell
     Try
       action()
       Return True
-    Catch ex As SetupError
-      ShowProblem(Lang.Render(ex.Info))
     Catch ex As Exception
-      ' File, registry and shell link failures carry the system's own message.
-      ShowProblem(Lang.T("setup_failed", ex.Message))
+      ShowProblem(SetupProgram.Describe(ex))
     End Try
     Return False
   End Function
@@ -44,14 +41,18 @@ Partial Friend Module SetupProgram
     Try
       Installation.Uninstall()
       text = Lang.T("setup_uninstalled")
-    Catch ex As SetupError
-      text = Lang.Render(ex.Info)
-      icon = MessageBoxImage.Warning
     Catch ex As Exception
-      text = Lang.T("setup_failed", ex.Message)
+      text = Describe(ex)
       icon = MessageBoxImage.Warning
     End Try
     MessageBox.Show(text, Product.Name, MessageBoxButton.OK, icon)
     Installation.DeleteSelfLater()
   End Sub
+
+  ''' <summary>The text for a failed install or uninstall: a SetupError's own message;
+  '''   file, registry and shell link failures carry the system's message.</summary>
+  Public Function Describe(ex As Exception) As String
+    Dim known = TryCast(ex, SetupError)
+    Return If(known IsNot Nothing, Lang.Render(known.Info), Lang.T("setup_failed", ex.Message))
+  End Function
 End Module
