@@ -15,7 +15,7 @@ Friend Module Conversion
             ' 1024 * 1024 * 1024 = 1,073,741,824 bytes is the largest accepted input.
             If info.Length > 1024L * 1024L * 1024L Then Return Failed("err_file_too_big", 1024L)
 
-            temp = Names.Temp(source)
+            Dim tempName As String = Names.Temp(source)
             Dim summary As Summary = Nothing
 
             Using input As New IO.FileStream(source, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read, 65536)
@@ -35,7 +35,10 @@ Friend Module Conversion
                     End If
 
                     ' CreateNew fails if the temp name already exists instead of overwriting it.
-                    Using output As New IO.FileStream(temp, IO.FileMode.CreateNew, IO.FileAccess.Write, IO.FileShare.None, 65536)
+                    ' temp is set only once this run has created the file, so the Finally block
+                    ' never deletes a file that was already there.
+                    Using output As New IO.FileStream(tempName, IO.FileMode.CreateNew, IO.FileAccess.Write, IO.FileShare.None, 65536)
+                        temp = tempName
                         Dim converter As New Converter(package, keep)
                         summary = converter.WriteTo(output)
                     End Using
