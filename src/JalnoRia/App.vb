@@ -131,11 +131,10 @@ Friend Module Prefs
     Public Function Load() As AppSettings
         ' Folder is preset so a missing or rejected "folder" line still leaves a folder.
         Dim s As New AppSettings With {.Folder = DefaultFolder()}
-        Dim info As FileInfo
         ' On any error the settings come back with whatever was applied before it, and the program
         ' goes on.
         Try
-            info = New FileInfo(FilePath)
+            Dim info As New FileInfo(FilePath)
             If Not info.Exists OrElse info.Length > MaxBytes Then _
                 Return s
             For Each line In File.ReadAllLines(
@@ -203,11 +202,11 @@ Friend Module Prefs
             body.Append("lang=").AppendLine(s.Language)
 
         Try
-            Dim target As String = FilePath, tmp As String
+            Dim target As String = FilePath
             Directory.CreateDirectory(Path.GetDirectoryName(target))
             ' The text goes to a sibling .tmp file first, so a failed write leaves the previous
             ' settings file as it was.
-            tmp = target & ".tmp"
+            Dim tmp As String = target & ".tmp"
             ' No byte-order mark is written.
             File.WriteAllText(tmp, body.ToString(),
                 New Text.UTF8Encoding(False))
@@ -724,7 +723,7 @@ Public NotInheritable Class TopFillPanel
                                Math.Max(0, available.Height - lowerNeed)))
         ' With a finite height the second child is measured again at what the first child left, so
         ' it is laid out to fill the rest rather than at its full wish.
-        If Double.IsInfinity(available.Height) = False Then _
+        If Not Double.IsInfinity(available.Height) Then _
             lower.Measure(New Size(available.Width,
                                    Math.Max(0, available.Height - upper.DesiredSize.Height)))
         ' An infinite height gives the plain sum. Example: 600 available, second needs 200, first

@@ -28,10 +28,7 @@ Friend Module Conversion
                     ' Already-cleaned files return before the temp file is created, so nothing is
                     ' written.
                     If Converter.IsCleaned(package) Then
-                        Dim skipped As New Outcome
-                        skipped.Skipped = True
-                        skipped.Message = New Msg("skip_already")
-                        Return skipped
+                        Return New Outcome With {.Skipped = True, .Message = New Msg("skip_already")}
                     End If
 
                     ' CreateNew fails if the temp name already exists instead of overwriting it.
@@ -39,8 +36,7 @@ Friend Module Conversion
                     ' never deletes a file that was already there.
                     Using output As New IO.FileStream(tempName, IO.FileMode.CreateNew, IO.FileAccess.Write, IO.FileShare.None, 65536)
                         temp = tempName
-                        Dim converter As New Converter(package, keep)
-                        summary = converter.WriteTo(output)
+                        summary = New Converter(package, keep).WriteTo(output)
                     End Using
                 End Using
 
@@ -159,9 +155,9 @@ Friend Module Conversion
 
     Private Function Recycle(fullPath As String) As Boolean
         Dim op As New ShFileOp With {
-            .Func = CUInt(&H3),
+            .Func = &H3UI,
             .From = fullPath & ChrW(0),
-            .Flags = CUShort(&H454)
+            .Flags = &H454US
         }
         ' The file must also be gone, so an operation that returns 0 but leaves the file counts as
         ' failure.

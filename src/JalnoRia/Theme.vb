@@ -21,19 +21,16 @@ Friend Module Theme
     End Sub
 
     Private Sub DarkTitleBar(win As Window)
-        Dim helper As New WindowInteropHelper(win)
-        Dim back As Color
-        Dim colorRef, enabled As Integer
-        Dim hwnd As IntPtr = helper.Handle
-        enabled = 1
+        Dim hwnd As IntPtr = New WindowInteropHelper(win).Handle
+        Dim enabled As Integer = 1
         ' Attribute 19 is tried only when attribute 20 is rejected.
         If DwmSetWindowAttribute(hwnd, 20, enabled, 4) <> 0 Then
             DwmSetWindowAttribute(hwnd, 19, enabled, 4)
         End If
         ' Throws if "Back" is missing or is not a SolidColorBrush.
-        back = DirectCast(win.FindResource("Back"), SolidColorBrush).Color
+        Dim back As Color = DirectCast(win.FindResource("Back"), SolidColorBrush).Color
         ' COLORREF byte order is 0x00BBGGRR. For example, R=0x20, G=0x30, B=0x40 gives 0x403020.
-        colorRef = CInt(back.R) Or CInt(back.G) << 8 Or CInt(back.B) << 16
+        Dim colorRef As Integer = CInt(back.R) Or CInt(back.G) << 8 Or CInt(back.B) << 16
         DwmSetWindowAttribute(hwnd, 35, colorRef, 4)
     End Sub
 
