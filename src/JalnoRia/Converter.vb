@@ -137,12 +137,12 @@ Friend NotInheritable Class Converter
                         If r.Depth = 1 Then objectId = If(r.LocalName = "object", r.GetAttribute("id"), Nothing)
                         If r.Depth <> 2 OrElse objectId Is Nothing OrElse r.LocalName <> "part" _
                                 OrElse Not Slicer.SettingParts.Contains(If(r.GetAttribute("subtype"), "")) Then Continue Do
-                        Dim [set] As HashSet(Of String) = Nothing
-                        If Not settingParts.TryGetValue(objectId, [set]) Then
-                            [set] = New HashSet(Of String)(StringComparer.Ordinal)
-                            settingParts.Add(objectId, [set])
+                        Dim partIds As HashSet(Of String) = Nothing
+                        If Not settingParts.TryGetValue(objectId, partIds) Then
+                            partIds = New HashSet(Of String)(StringComparer.Ordinal)
+                            settingParts.Add(objectId, partIds)
                         End If
-                        [set].Add(If(r.GetAttribute("id"), ""))
+                        partIds.Add(If(r.GetAttribute("id"), ""))
                     Loop
                 End Sub, False)
         Next

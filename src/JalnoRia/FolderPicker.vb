@@ -80,9 +80,9 @@ Module FolderPicker
             If IO.Directory.Exists(initial) Then
                 ' The IID comes from the Guid attribute on the interface above.
                 Dim iid = GetType(IShellItem).GUID
-                Dim itemUnknown As IShellItem = Nothing
-                If SHCreateItemFromParsingName(initial, IntPtr.Zero, iid, itemUnknown) = 0 Then
-                    dlg.SetFolder(itemUnknown)
+                Dim folderItem As IShellItem = Nothing
+                If SHCreateItemFromParsingName(initial, IntPtr.Zero, iid, folderItem) = 0 Then
+                    dlg.SetFolder(folderItem)
                 End If
             End If
 
